@@ -1,0 +1,211 @@
+Imports System.Windows.Shapes
+Imports System.Windows.Controls
+Imports System.Windows.Media
+Imports System.Windows
+''' <summary>
+''' Wave 的交互逻辑
+''' </summary>
+Public Partial Class Wave
+    Inherits UserControl
+
+    Dim _Stroke As Color
+    Public Property Stroke() As Color
+        Get
+            Return _Stroke
+        End Get
+        Set(ByVal value As Color)
+            _Stroke = value
+            init()
+        End Set
+    End Property
+    Dim _StrokeThickness As Double
+    Public Property StrokeThickness() As Double
+        Get
+            Return _StrokeThickness
+        End Get
+        Set(ByVal value As Double)
+            _StrokeThickness = value
+            init()
+        End Set
+    End Property
+    Dim _StartAngle As Double
+    Public Property StartAngle() As Double
+        Get
+            Return _StartAngle
+        End Get
+        Set(ByVal value As Double)
+            _StartAngle = value
+            init()
+        End Set
+    End Property
+    Dim _StepAngle As Double
+    Public Property StepAngle() As Double
+        Get
+            Return _StepAngle
+        End Get
+        Set(ByVal value As Double)
+            ' Unlike the other setters, this one does not redraw.
+            _StepAngle = value
+        End Set
+    End Property
+    Dim _Amplitude As Double
+    Public Property Amplitude() As Double
+        Get
+            Return _Amplitude
+        End Get
+        Set(ByVal value As Double)
+            _Amplitude = value
+            init()
+        End Set
+    End Property
+    Dim _WaveLength As Double
+    Public Property WaveLength() As Double
+        Get
+            Return _WaveLength
+        End Get
+        Set(ByVal value As Double)
+            _WaveLength = value
+            init()
+        End Set
+    End Property
+    Dim _ShowLine As Boolean
+    Public Property ShowLine() As Boolean
+        Get
+            Return _ShowLine
+        End Get
+        Set(ByVal value As Boolean)
+            _ShowLine = value
+            init()
+        End Set
+    End Property
+    Dim _ShowSine As Boolean
+    Public Property ShowSine() As Boolean
+        Get
+            Return _ShowSine
+        End Get
+        Set(ByVal value As Boolean)
+            _ShowSine = value
+            init()
+        End Set
+    End Property
+    Dim _StartPoint As Point
+    Public Property StartPoint() As Point
+        Get
+            Return _StartPoint
+        End Get
+        Set(ByVal value As Point)
+            _StartPoint = value
+            init()
+        End Set
+    End Property
+    Dim _EndPoint As Point
+    Public Property EndPoint() As Point
+        Get
+            Return _EndPoint
+        End Get
+        Set(ByVal value As Point)
+            _EndPoint = value
+            init()
+        End Set
+    End Property
+    Private Sub Wave_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        init()
+    End Sub
+    ''' <summary>
+    ''' Rebuilds the whole drawing. The wave is first laid out along the x axis from 0 to lenth,
+    ''' then rotated and moved so that axis runs from StartPoint to EndPoint.
+    ''' </summary>
+    Private Sub init()
+        ' Old shapes are removed first so that each redraw does not stack on top of the last one.
+        canvas1.Children.Clear()
+        Dim lenth As Double = (((_StartPoint.X - _EndPoint.X) ^ 2) + ((_StartPoint.Y - _EndPoint.Y) ^ 2)) ^ (1 / 2)
+
+        Dim angleL As Double
+        Dim angle2L As Double
+        Dim angle3L As Double
+        Dim angle4L As Double
+        Dim angleOK As Double
+        Dim slopeK As Double = -2.0408163265306123
+
+
+        Dim ShowTop As Double = -100
+        Dim ShowDown As Double = 100
+        Dim ShowTopL As Double
+        Dim ShowDownL As Double
+        ShowTopL = (ShowTop) / slopeK + lenth
+        ShowDownL = (ShowDown) / slopeK + lenth
+        angleL = (ShowTopL + ShowDownL) / 2
+        angle3L = ShowDown - ShowTop
+        angle2L = ShowTopL - ShowDownL
+        angleOK = (angle3L) * (ShowTopL) + (angle2L) * ShowTop
+        angle4L = WaveLength * 360
+        Dim angle5L As Double
+        ' Degrees of phase per unit of length, so WaveLength is the number of full periods across
+        ' the segment. For example, WaveLength 2 over a length of 360 gives 720 / 360 = 2 degrees
+        ' per unit, which is two periods.
+        angle5L = angle4L / lenth
+
+        Dim h As New GeometryGroup()
+        Dim uh As Double = StartAngle * Math.PI / 180
+        If ShowSine Then
+            ' Built from one-unit segments, so the last segment can reach up to one unit past
+            ' lenth.
+            For i As Double = 0 To lenth Step 1
+                Dim sl As New LineGeometry()
+                ' Y is negated because screen y grows downward, so a positive sine is drawn above
+                ' the baseline.
+                sl.StartPoint = New Point(i, -Math.Sin(i * angle5L * Math.PI / 180 + uh) * Amplitude)
+                sl.EndPoint = New Point(i + 1, -Math.Sin((i + 1) * angle5L * Math.PI / 180 + uh) * Amplitude)
+                Dim x1 As Double = i
+                Dim x2 As Double = i + 1
+                Dim y1 As Double = -Math.Sin(i * angle5L * Math.PI / 180 + uh) * Amplitude
+                Dim y2 As Double = -Math.Sin((i + 1) * angle5L * Math.PI / 180 + uh) * Amplitude
+                Dim lineA As Double = y2 - y1
+                Dim lineB As Double = x1 - x2
+                Dim lineC As Double = (lineA) * (x1) + (lineB) * y1
+                Dim det As Double = angle3L * lineB - lineA * angle2L
+                Dim angle4 As Double = (lineB * angleOK - angle2L * lineC) / det
+                Dim angle5 As Double = (angle3L * lineC - lineA * angleOK) / det
+
+                h.Children.Add(sl)
+            Next
+        End If
+
+        If ShowLine Then
+            Dim l As New LineGeometry()
+            l.StartPoint = New Point(0, 0)
+            l.EndPoint = New Point(lenth, 0)
+            h.Children.Add(l)
+        End If
+
+
+        Dim a As New Path()
+        Dim b As New TransformGroup()
+        Dim c As New RotateTransform()
+        Dim t As New TranslateTransform()
+        Dim s As New ScaleTransform()
+
+        ' Atan only returns -90 to 90 degrees. When StartPoint lies to the right of EndPoint, the
+        ' extra 180 below turns the axis to point from start to end. For example, start (100,0)
+        ' and end (0,0) give 0 + 180.
+        Dim angle As Double = (Math.Atan((_StartPoint.Y - _EndPoint.Y) / (_StartPoint.X - _EndPoint.X))) * 180 / (Math.PI)
+        If _StartPoint.X - _EndPoint.X > 0 Then
+            c.Angle = 180 + angle
+        Else
+            c.Angle = angle
+        End If
+        b.Children.Add(c)
+        Me.RenderTransformOrigin = New Point(0, 0.5)
+        a.RenderTransform = b
+        a.StrokeEndLineCap = PenLineCap.Round
+        a.StrokeStartLineCap = PenLineCap.Round
+        a.Stroke = New SolidColorBrush(_Stroke)
+        a.StrokeThickness = _StrokeThickness
+        a.Data = h
+
+        ' The path's own origin lands on StartPoint, and the rotation turns about that origin.
+        Canvas.SetLeft(a, _StartPoint.X)
+        Canvas.SetTop(a, _StartPoint.Y)
+        canvas1.Children.Add(a)
+    End Sub
+End Class
