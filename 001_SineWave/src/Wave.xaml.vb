@@ -108,7 +108,7 @@ Public Partial Class Wave
             init()
         End Set
     End Property
-    Private Sub Wave_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+    Private Sub Wave_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         init()
     End Sub
     ''' <summary>
