@@ -61,7 +61,6 @@ Public Class Photon1
         End Get
         Set(ByVal value As Brush)
             SetValue(PhotonStrokeProperty, value)
-            ' The path has no binding to this property, so each set copies the brush across.
             Elem.Stroke = value
         End Set
     End Property
