@@ -187,9 +187,10 @@ Public Partial Class Wave
 
         ' Atan only returns -90 to 90 degrees. When StartPoint lies to the right of EndPoint, the
         ' extra 180 below turns the axis to point from start to end. For example, start (100,0)
-        ' and end (0,0) give 0 + 180.
+        ' and end (0,0) give 0 + 180. Equal X takes the 180 too: Atan then gives -90 for an end
+        ' below the start, and -90 + 180 points the axis down.
         Dim angle As Double = (Math.Atan((_StartPoint.Y - _EndPoint.Y) / (_StartPoint.X - _EndPoint.X))) * 180 / (Math.PI)
-        If _StartPoint.X - _EndPoint.X > 0 Then
+        If _StartPoint.X - _EndPoint.X >= 0 Then
             c.Angle = 180 + angle
         Else
             c.Angle = angle
