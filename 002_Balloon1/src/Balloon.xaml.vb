@@ -224,14 +224,12 @@ Partial Public Class Balloon
         Dim l1111, l2222, l3333, l4444, l5555, l6666, l7777 As LineSegment
         Dim heigh222 As Double
 
-        ' Tip Y picks the side the pointer leaves from. A Y above 0 and below BalloonHeight gives
+        ' Tip Y picks the side the pointer leaves from. A Y from 0 up to below BalloonHeight gives
         ' a side pointer, a Y at or beyond BalloonHeight a bottom pointer, and a negative Y a top
-        ' pointer. A Y of exactly 0 matches no branch, so bal.Data keeps its previous geometry, or
-        ' none before the first build. BalloonTip uses the control's own coordinates, the same
-        ' space as BalloonWidth and BalloonHeight. The default tip (30, 80) with height 30 takes
-        ' the bottom branch.
+        ' pointer. BalloonTip uses the control's own coordinates, the same space as BalloonWidth
+        ' and BalloonHeight. The default tip (30, 80) with height 30 takes the bottom branch.
         Dim yt As Double = BalloonTip.Y
-        If yt > 0 Then
+        If yt >= 0 Then
             If BalloonTip.Y < BalloonHeight Then
 
                 ' Any tip left of the right edge, including one inside the body, draws the pointer
@@ -683,9 +681,8 @@ Partial Public Class Balloon
         Dim t4 As FormattedText
         Dim th4 As Double
         Dim yt As Double = BalloonTip.Y
-        ' Branches follow the same tip-Y ranges as BalloonPathInit. A Y of exactly 0 sets no
-        ' margin member, so txb keeps the margin from the previous call.
-        If yt > 0 Then
+        ' Branches follow the same tip-Y ranges as BalloonPathInit.
+        If yt >= 0 Then
             If BalloonTip.Y < BalloonHeight Then
                 If BalloonTip.X < BalloonWidth Then
                     txb.VerticalAlignment = Windows.VerticalAlignment.Top
@@ -694,8 +691,8 @@ Partial Public Class Balloon
 
                     ' Text is measured with no width limit and with the same font family txb uses
                     ' in XAML, so t.Width is the one-line width. Changing either font alone throws
-                    ' off the centring. FormattedText throws if BalloonText is Nothing.
-                    t = New FormattedText(BalloonText, _
+                    ' off the centring. Text that is Nothing is measured as empty.
+                    t = New FormattedText(If(BalloonText, ""), _
     System.Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, _
     New Typeface("Times new Roman"), BalloonFontSize, BalloonTextForeground)
                     th = t.Height
@@ -714,7 +711,7 @@ Partial Public Class Balloon
                     txb.VerticalAlignment = Windows.VerticalAlignment.Top
                     txb.HorizontalAlignment = Windows.HorizontalAlignment.Left
 
-                    t2 = New FormattedText(BalloonText, _
+                    t2 = New FormattedText(If(BalloonText, ""), _
     System.Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, _
     New Typeface("Times new Roman"), BalloonFontSize, BalloonTextForeground)
                     th2 = t2.Height
@@ -729,7 +726,7 @@ Partial Public Class Balloon
             Else
                 txb.VerticalAlignment = Windows.VerticalAlignment.Top
 
-                t3 = New FormattedText(BalloonText, _
+                t3 = New FormattedText(If(BalloonText, ""), _
    System.Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, _
    New Typeface("Times new Roman"), BalloonFontSize, BalloonTextForeground)
                 th3 = t3.Height
@@ -744,21 +741,20 @@ Partial Public Class Balloon
             End If
         ElseIf yt < 0 Then
 
-            txb.VerticalAlignment = Windows.VerticalAlignment.Bottom
-            t4 = New FormattedText(BalloonText, _
+            txb.VerticalAlignment = Windows.VerticalAlignment.Top
+            t4 = New FormattedText(If(BalloonText, ""), _
    System.Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, _
    New Typeface("Times new Roman"), BalloonFontSize, BalloonTextForeground)
             th4 = t4.Height
             If t4.Width + 6 * BalloonLineThickness < BalloonWidth Then
                 m.Left = (BalloonWidth - t4.Width) / 2
-                m.Bottom = (BalloonHeight - th4) / 2
+                m.Top = (BalloonHeight - th4) / 2
             Else
-                m.Bottom = BalloonLineThickness + 4
+                m.Top = BalloonLineThickness + 4
                 m.Left = BalloonLineThickness + 4
             End If
         End If
-        ' m is a field that persists between calls. Each branch overwrites Left and only one of
-        ' Top or Bottom, so the other keeps its earlier value.
+        ' m is a field that persists between calls. Each branch overwrites its Left and Top.
         txb.Margin = m
         ' A negative Width throws, so BalloonWidth must be at least 6 * BalloonLineThickness.
         txb.Width = BalloonWidth - 6 * BalloonLineThickness
