@@ -61,7 +61,7 @@ Public Class Photon1
         End Get
         Set(ByVal value As Brush)
             SetValue(PhotonStrokeProperty, value)
-            Elem.Stroke = value
+            Elem.SetCurrentValue(Shapes.Path.StrokeProperty, value)
         End Set
     End Property
 
@@ -71,7 +71,7 @@ Public Class Photon1
         End Get
         Set(ByVal value As Double)
             SetValue(StrokeThicknessProperty, value)
-            Elem.StrokeThickness = StrokeThickness
+            Elem.SetCurrentValue(Shapes.Path.StrokeThicknessProperty, StrokeThickness)
         End Set
     End Property
 
@@ -81,7 +81,7 @@ Public Class Photon1
         End Get
         Set(ByVal value As Double)
             SetValue(PhotonWidthProperty, value)
-            grid1.Width = PhotonWidth
+            grid1.SetCurrentValue(FrameworkElement.WidthProperty, PhotonWidth)
         End Set
     End Property
 
@@ -91,7 +91,7 @@ Public Class Photon1
         End Get
         Set(ByVal value As Double)
             SetValue(PhotonHeightProperty, value)
-            grid1.Height = PhotonHeight
+            grid1.SetCurrentValue(FrameworkElement.HeightProperty, PhotonHeight)
         End Set
     End Property
 
