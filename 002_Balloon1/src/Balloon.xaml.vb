@@ -19,7 +19,7 @@ Partial Public Class Balloon
 
     Public Shared BalloonWidthProperty As DependencyProperty = _
      DependencyProperty.Register("BalloonWidth", GetType(Double), _
-     GetType(Balloon), New FrameworkPropertyMetadata(Double.Parse(90), _
+     GetType(Balloon), New FrameworkPropertyMetadata(90.0, _
      FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, _
      New PropertyChangedCallback(AddressOf BalloonPathPropertyChanged)))
 
@@ -29,7 +29,7 @@ Partial Public Class Balloon
     ''' </summary>
     Public Shared BalloonHeightProperty As DependencyProperty = _
      DependencyProperty.Register("BalloonHeight", GetType(Double), _
-     GetType(Balloon), New FrameworkPropertyMetadata(Double.Parse(30), _
+     GetType(Balloon), New FrameworkPropertyMetadata(30.0, _
      New PropertyChangedCallback(AddressOf BalloonPathPropertyChanged)))
 
     Public Shared BalloonTipProperty As DependencyProperty = _
@@ -40,7 +40,7 @@ Partial Public Class Balloon
 
     Public Shared BalloonCornerProperty As DependencyProperty = _
      DependencyProperty.Register("BalloonCorner", GetType(Double), _
-     GetType(Balloon), New FrameworkPropertyMetadata(Double.Parse(5), _
+     GetType(Balloon), New FrameworkPropertyMetadata(5.0, _
       FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, _
      New PropertyChangedCallback(AddressOf BalloonPathPropertyChanged)))
 
@@ -54,7 +54,7 @@ Partial Public Class Balloon
 
     Public Shared BalloonFontSizeProperty As DependencyProperty = _
  DependencyProperty.Register("BalloonFontSize", GetType(Double), _
- GetType(Balloon), New FrameworkPropertyMetadata(Double.Parse(14), _
+ GetType(Balloon), New FrameworkPropertyMetadata(14.0, _
  FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, _
  New PropertyChangedCallback(AddressOf BalloonTextPropertyChanged)))
 
@@ -69,7 +69,7 @@ Partial Public Class Balloon
     ''' </summary>
     Public Shared BalloonLineThicknessProperty As DependencyProperty = _
  DependencyProperty.Register("BalloonLineThickness", GetType(Double), _
- GetType(Balloon), New FrameworkPropertyMetadata(Double.Parse(3)))
+ GetType(Balloon), New FrameworkPropertyMetadata(3.0))
 
     Private beg As New BeginStoryboard
     Private m As Thickness

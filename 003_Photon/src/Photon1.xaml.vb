@@ -19,19 +19,19 @@ Public Class Photon1
      DependencyProperty.Register("StrokeThickness",
      GetType(Double),
      GetType(Photon1),
-     New FrameworkPropertyMetadata(Double.Parse(1)))
+     New FrameworkPropertyMetadata(1.0))
 
     Public Shared PhotonWidthProperty As DependencyProperty =
     DependencyProperty.Register("PhotonWidth",
         GetType(Double),
     GetType(Photon1),
-    New FrameworkPropertyMetadata(Double.Parse(30)))
+    New FrameworkPropertyMetadata(30.0))
 
     Public Shared PhotonHeightProperty As DependencyProperty =
         DependencyProperty.Register("PhotonHeight",
             GetType(Double),
             GetType(Photon1),
-        New FrameworkPropertyMetadata(Double.Parse(15)))
+        New FrameworkPropertyMetadata(15.0))
 
     ''' <summary>
     ''' No metadata is given, so the default is False.
