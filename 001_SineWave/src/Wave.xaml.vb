@@ -112,18 +112,18 @@ Public Partial Class Wave
         init()
     End Sub
     ''' <summary>
-    ''' Rebuilds the whole drawing. The wave is first laid out along the x axis from 0 to lenth,
+    ''' Rebuilds the whole drawing. The wave is first laid out along the x axis from 0 to length,
     ''' then rotated and moved so that axis runs from StartPoint to EndPoint.
     ''' </summary>
     Private Sub init()
         ' Old shapes are removed first so that each redraw does not stack on top of the last one.
         canvas1.Children.Clear()
-        Dim lenth As Double = (((_StartPoint.X - _EndPoint.X) ^ 2) + ((_StartPoint.Y - _EndPoint.Y) ^ 2)) ^ (1 / 2)
+        Dim length As Double = (((_StartPoint.X - _EndPoint.X) ^ 2) + ((_StartPoint.Y - _EndPoint.Y) ^ 2)) ^ (1 / 2)
 
         Dim angleL As Double
         Dim angle2L As Double
         Dim angle3L As Double
-        Dim angle4L As Double
+        Dim totalPhase As Double
         Dim angleOK As Double
         Dim slopeK As Double = -2.0408163265306123
 
@@ -132,34 +132,34 @@ Public Partial Class Wave
         Dim ShowDown As Double = 100
         Dim ShowTopL As Double
         Dim ShowDownL As Double
-        ShowTopL = (ShowTop) / slopeK + lenth
-        ShowDownL = (ShowDown) / slopeK + lenth
+        ShowTopL = (ShowTop) / slopeK + length
+        ShowDownL = (ShowDown) / slopeK + length
         angleL = (ShowTopL + ShowDownL) / 2
         angle3L = ShowDown - ShowTop
         angle2L = ShowTopL - ShowDownL
         angleOK = (angle3L) * (ShowTopL) + (angle2L) * ShowTop
-        angle4L = WaveLength * 360
-        Dim angle5L As Double
+        totalPhase = WaveLength * 360
+        Dim phasePerUnit As Double
         ' Degrees of phase per unit of length, so WaveLength is the number of full periods across
         ' the segment. For example, WaveLength 2 over a length of 360 gives 720 / 360 = 2 degrees
         ' per unit, which is two periods.
-        angle5L = angle4L / lenth
+        phasePerUnit = totalPhase / length
 
-        Dim h As New GeometryGroup()
-        Dim uh As Double = StartAngle * Math.PI / 180
+        Dim geometry As New GeometryGroup()
+        Dim startRadians As Double = StartAngle * Math.PI / 180
         If ShowSine Then
             ' Built from one-unit segments, so the last segment can reach up to one unit past
-            ' lenth.
-            For i As Double = 0 To lenth Step 1
+            ' length.
+            For i As Double = 0 To length Step 1
                 Dim sl As New LineGeometry()
                 ' Y is negated because screen y grows downward, so a positive sine is drawn above
                 ' the baseline.
-                sl.StartPoint = New Point(i, -Math.Sin(i * angle5L * Math.PI / 180 + uh) * Amplitude)
-                sl.EndPoint = New Point(i + 1, -Math.Sin((i + 1) * angle5L * Math.PI / 180 + uh) * Amplitude)
+                sl.StartPoint = New Point(i, -Math.Sin(i * phasePerUnit * Math.PI / 180 + startRadians) * Amplitude)
+                sl.EndPoint = New Point(i + 1, -Math.Sin((i + 1) * phasePerUnit * Math.PI / 180 + startRadians) * Amplitude)
                 Dim x1 As Double = i
                 Dim x2 As Double = i + 1
-                Dim y1 As Double = -Math.Sin(i * angle5L * Math.PI / 180 + uh) * Amplitude
-                Dim y2 As Double = -Math.Sin((i + 1) * angle5L * Math.PI / 180 + uh) * Amplitude
+                Dim y1 As Double = -Math.Sin(i * phasePerUnit * Math.PI / 180 + startRadians) * Amplitude
+                Dim y2 As Double = -Math.Sin((i + 1) * phasePerUnit * Math.PI / 180 + startRadians) * Amplitude
                 Dim lineA As Double = y2 - y1
                 Dim lineB As Double = x1 - x2
                 Dim lineC As Double = (lineA) * (x1) + (lineB) * y1
@@ -167,15 +167,15 @@ Public Partial Class Wave
                 Dim angle4 As Double = (lineB * angleOK - angle2L * lineC) / det
                 Dim angle5 As Double = (angle3L * lineC - lineA * angleOK) / det
 
-                h.Children.Add(sl)
+                geometry.Children.Add(sl)
             Next
         End If
 
         If ShowLine Then
             Dim l As New LineGeometry()
             l.StartPoint = New Point(0, 0)
-            l.EndPoint = New Point(lenth, 0)
-            h.Children.Add(l)
+            l.EndPoint = New Point(length, 0)
+            geometry.Children.Add(l)
         End If
 
 
@@ -202,7 +202,7 @@ Public Partial Class Wave
         a.StrokeStartLineCap = PenLineCap.Round
         a.Stroke = New SolidColorBrush(_Stroke)
         a.StrokeThickness = _StrokeThickness
-        a.Data = h
+        a.Data = geometry
 
         ' The path's own origin lands on StartPoint, and the rotation turns about that origin.
         Canvas.SetLeft(a, _StartPoint.X)
