@@ -120,24 +120,7 @@ Public Partial Class Wave
         canvas1.Children.Clear()
         Dim length As Double = (((_StartPoint.X - _EndPoint.X) ^ 2) + ((_StartPoint.Y - _EndPoint.Y) ^ 2)) ^ (1 / 2)
 
-        Dim angleL As Double
-        Dim angle2L As Double
-        Dim angle3L As Double
         Dim totalPhase As Double
-        Dim angleOK As Double
-        Dim slopeK As Double = -2.0408163265306123
-
-
-        Dim ShowTop As Double = -100
-        Dim ShowDown As Double = 100
-        Dim ShowTopL As Double
-        Dim ShowDownL As Double
-        ShowTopL = (ShowTop) / slopeK + length
-        ShowDownL = (ShowDown) / slopeK + length
-        angleL = (ShowTopL + ShowDownL) / 2
-        angle3L = ShowDown - ShowTop
-        angle2L = ShowTopL - ShowDownL
-        angleOK = (angle3L) * (ShowTopL) + (angle2L) * ShowTop
         totalPhase = WaveLength * 360
         Dim phasePerUnit As Double
         ' Degrees of phase per unit of length, so WaveLength is the number of full periods across
@@ -156,16 +139,6 @@ Public Partial Class Wave
                 ' the baseline.
                 sl.StartPoint = New Point(i, -Math.Sin(i * phasePerUnit * Math.PI / 180 + startRadians) * Amplitude)
                 sl.EndPoint = New Point(i + 1, -Math.Sin((i + 1) * phasePerUnit * Math.PI / 180 + startRadians) * Amplitude)
-                Dim x1 As Double = i
-                Dim x2 As Double = i + 1
-                Dim y1 As Double = -Math.Sin(i * phasePerUnit * Math.PI / 180 + startRadians) * Amplitude
-                Dim y2 As Double = -Math.Sin((i + 1) * phasePerUnit * Math.PI / 180 + startRadians) * Amplitude
-                Dim lineA As Double = y2 - y1
-                Dim lineB As Double = x1 - x2
-                Dim lineC As Double = (lineA) * (x1) + (lineB) * y1
-                Dim det As Double = angle3L * lineB - lineA * angle2L
-                Dim angle4 As Double = (lineB * angleOK - angle2L * lineC) / det
-                Dim angle5 As Double = (angle3L * lineC - lineA * angleOK) / det
 
                 geometry.Children.Add(sl)
             Next
@@ -182,8 +155,6 @@ Public Partial Class Wave
         Dim a As New Path()
         Dim b As New TransformGroup()
         Dim c As New RotateTransform()
-        Dim t As New TranslateTransform()
-        Dim s As New ScaleTransform()
 
         ' Atan only returns -90 to 90 degrees. When StartPoint lies to the right of EndPoint, the
         ' extra 180 below turns the axis to point from start to end. For example, start (100,0)

@@ -1,7 +1,6 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media
-Imports System.Windows.Media.Animation
 
 Partial Public Class Balloon
     Inherits UserControl
@@ -71,7 +70,6 @@ Partial Public Class Balloon
  DependencyProperty.Register("BalloonLineThickness", GetType(Double), _
  GetType(Balloon), New FrameworkPropertyMetadata(3.0))
 
-    Private beg As New BeginStoryboard
     Private m As Thickness
 
     Public Sub New()
